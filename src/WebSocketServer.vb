@@ -420,7 +420,7 @@ Public Class WebSocketServer
 
             ' True only means the session was started. Connection and authorization results arrive
             ' later through the status route and the control queue.
-            Task.Run(Async Function() Await ConnectAndRunAsync(context).ConfigureAwait(False))
+            Task.Run(Function() ConnectAndRunAsync(context))
             Return True
         Catch ex As Exception
             WriteDebugLog("Connector start failed: " & ex.Message)
@@ -2587,7 +2587,7 @@ Public Class WebSocketServer
             ' The heartbeat runs from socket open, before pusher:connection_established arrives.
             StartHeartbeat(context)
             ThrowIfObsolete(context)
-            ReceiveLoopAsync(context)
+            Await ReceiveLoopAsync(context).ConfigureAwait(False)
             ThrowIfObsolete(context)
         Catch ex As OperationCanceledException
         Catch ex As Exception
