@@ -270,6 +270,7 @@ Partial Class WebSocketServer
         <InlineData("!101,EURUSD,hold,0.10,1.08500,0,0,2026.12.01 10:00:00!", False)>
         <InlineData("!101,EURUSD,buy,0.10,1.08500,0,0,2026-12-01 10:00:00!", False)>
         <InlineData("!101,EURUSD,buy,0.10,1.08500,0,0,2026.02.30 10:00:00!", False)>
+        <InlineData("!101,EURUSD,buy,0.10,1.08500,0,0,1970.01.01 00:00:00!", False)>
         <InlineData("!101,EURUSD,buy,0,1.08500,0,0,2026.12.01 10:00:00!", False)>
         <InlineData("!101,EURUSD,buy,0.10,1.08500,-1,0,2026.12.01 10:00:00!", False)>
         <InlineData("!101,EURUSD,buy,1e999,1.08500,0,0,2026.12.01 10:00:00!", False)>
