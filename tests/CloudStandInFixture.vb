@@ -10,10 +10,7 @@ Public NotInheritable Class CloudStandInFixture
     Private ReadOnly lines As New List(Of String)()
 
     Public Sub New()
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Port = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
+        Port = FreePort()
 
         Dim root = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
         While Not Directory.Exists(Path.Combine(root.FullName, "stubs"))
@@ -37,6 +34,15 @@ Public NotInheritable Class CloudStandInFixture
             Throw New InvalidOperationException("The cloud stand-in did not start.")
         End If
     End Sub
+
+    ''' <summary>A loopback port that nothing listens on when this returns.</summary>
+    Public Shared Function FreePort() As Integer
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Return port
+    End Function
 
     Public ReadOnly Property Url As String
         Get

@@ -99,11 +99,7 @@ Partial Class WebSocketServer
             Assert.False(StartListening("http://127.0.0.1:" & cloud.Port & "/app/key", "licence", "5001"))
             Assert.EndsWith("state=ERROR;detail=START_FAILED", GetStatus())
 
-            Dim unused As New TcpListener(IPAddress.Loopback, 0)
-            unused.Start()
-            Dim port = CType(unused.LocalEndpoint, IPEndPoint).Port
-            unused.Stop()
-            Assert.True(StartListening("ws://127.0.0.1:" & port & "/app/key", "licence", "5001"))
+            Assert.True(StartListening("ws://127.0.0.1:" & CloudStandInFixture.FreePort() & "/app/key", "licence", "5001"))
             Assert.EndsWith("state=ERROR;detail=CONNECT_FAILED", WaitForStatus("state=ERROR"))
             ' Debug logging is off, so nothing is written.
             Assert.Equal("", File.ReadAllText("PrismConnect_Debug.log"))
