@@ -43,9 +43,9 @@ Partial Class WebSocketServer
             Return SerializeObject(message)
         End Function
 
-        Private Shared Function WaitForStatus(part As String) As String
+        Private Shared Function WaitForStatus(part As String, Optional milliseconds As Integer = 10000) As String
             Dim watch = Stopwatch.StartNew()
-            While Not GetStatus().Contains(part) AndAlso watch.ElapsedMilliseconds < 10000
+            While Not GetStatus().Contains(part) AndAlso watch.ElapsedMilliseconds < milliseconds
                 Thread.Sleep(20)
             End While
             Return GetStatus()
@@ -232,6 +232,45 @@ Partial Class WebSocketServer
 
             Assert.False(Await HandleMessageAsync(context, "{""event"":""pusher:error"",""data"":{""code"":4009}}"))
             Assert.EndsWith("state=ERROR;detail=CHANNEL_ERROR", GetStatus())
+        End Function
+
+        <Fact>
+        Public Async Function HeartbeatPingsAndEndsASilentSession() As Task
+            Dim defaultInterval = HeartbeatIntervalMs
+            HeartbeatIntervalMs = 1000
+            Try
+                Dim context = Await AuthorizeBehindLicenceAsync()
+                Dim mark = cloud.LineCount()
+                StartHeartbeat(context)
+                Assert.NotNull(cloud.WaitForLine(mark, "frame ", """event"":""pusher:ping"""))
+                mark = cloud.LineCount()
+                Assert.NotNull(cloud.WaitForLine(mark, "frame ", """event"":""pusher:ping"""))
+                Assert.True(IsSessionAuthorized())
+
+                ' Nothing is received on this context, so the silence deadline ends it.
+                Assert.EndsWith("state=ERROR;detail=STALE_INBOUND",
+                                WaitForStatus("state=ERROR", context.InboundSilenceDeadlineMilliseconds + 5000))
+                Assert.Equal("ERROR: Connection timed out. Reconnecting.", GetData())
+                Assert.False(IsSessionAuthorized())
+            Finally
+                HeartbeatIntervalMs = defaultInterval
+            End Try
+        End Function
+
+        <Fact>
+        Public Async Function SynchronizationDeadlineEndsOnlyAnUnsynchronizedSession() As Task
+            Dim context = Await SubscribeBehindLicenceAsync(CompletePlan, PrismFullTradeChannel)
+            StartSynchronizationDeadline(context, 500)
+            Assert.EndsWith("state=ERROR;detail=SYNC_HANDSHAKE_TIMEOUT", WaitForStatus("state=ERROR"))
+            Assert.Equal("ERROR: Cloud synchronization timed out. Reconnecting.", GetData())
+
+            context = Await SubscribeBehindLicenceAsync(CompletePlan, PrismFullTradeChannel)
+            StartSynchronizationDeadline(context, 1000)
+            Assert.True(Await HandleMessageAsync(context, ChannelEvent("pusher_internal:subscription_succeeded", PrismFullTradeChannel)))
+            Assert.True(Await HandleMessageAsync(context, ChannelEvent("trade.sync", PrismFullTradeChannel, FirstSnapshot)))
+            Await Task.Delay(1500)
+            Assert.EndsWith("state=AUTHORIZED;detail=PRIVATE_CHANNEL_SYNCHRONIZED", GetStatus())
+            Assert.True(IsSessionAuthorized())
         End Function
 
         <Fact>
