@@ -1684,12 +1684,12 @@ Public Class WebSocketServer
                     End If
 
                     If context.Socket.State = WebSocketState.Open Then
-                        Dim reservation As String = String.Empty
+                        Dim reservedChannel As String = String.Empty
                         ' The deadline is armed before the ping is sent, so a timer exists before
                         ' any reply can arrive. If a trade.sync clears the pending flag first
                         ' anyway, SetAuthoritativeResponseDeadline disposes the new timer instead
                         ' of storing it.
-                        Dim reserved = context.TryBeginAuthoritativeResponseWait(reservation)
+                        Dim reserved = context.TryBeginAuthoritativeResponseWait(reservedChannel)
                         If reserved Then
                             StartAuthoritativeResponseDeadline(context,
                                                                context.AuthoritativeResponseDeadlineMilliseconds)
@@ -2733,23 +2733,23 @@ Public Class WebSocketServer
             Case "pusher_internal:subscription_succeeded", "pusher:subscription_succeeded"
                 ThrowIfObsolete(context)
                 Dim subscribedChannel = GetString(values, "channel")
-                Dim sessionControlChannel = String.Empty
-                Dim sessionControlAuth = String.Empty
-                Dim sessionControlChannelData = String.Empty
+                Dim tradeChannel = String.Empty
+                Dim tradeAuth = String.Empty
+                Dim tradeChannelData = String.Empty
                 ' On the session channel's acknowledgement, the three returned values belong to
                 ' the trade channel, and sending them subscribes to it.
                 If context.TryAcknowledgeSessionControlSubscription(
                         subscribedChannel,
-                        sessionControlChannel,
-                        sessionControlAuth,
-                        sessionControlChannelData) Then
+                        tradeChannel,
+                        tradeAuth,
+                        tradeChannelData) Then
                     SetStatus(context, ConnectorState.Subscribing, "PRIVATE_CHANNEL")
                     Await SendMessageAsync(
                         context,
                         BuildPrivateSubscriptionMessage(
-                            sessionControlChannel,
-                            sessionControlAuth,
-                            sessionControlChannelData)).ConfigureAwait(False)
+                            tradeChannel,
+                            tradeAuth,
+                            tradeChannelData)).ConfigureAwait(False)
                     Return True
                 Else
                     Dim authoritativeSnapshot As String = Nothing
