@@ -1522,7 +1522,7 @@ Public Class WebSocketServer
 
     Private Shared Function BuildAuthorizationRejectedClientMessage(detail As String) As String
         ' The prefix lets the MT5 bridge invalidate stored credentials without parsing free text.
-        Dim sanitizedDetail = (If(detail, String.Empty)).Replace(vbCr, " ").Replace(vbLf, " ").Trim()
+        Dim sanitizedDetail = If(detail, String.Empty).Replace(vbCr, " ").Replace(vbLf, " ").Trim()
         If sanitizedDetail = String.Empty Then
             sanitizedDetail = "License or MT5 account authorization failed."
         End If
@@ -1858,10 +1858,9 @@ Public Class WebSocketServer
             inboundLease = Math.Max(MinimumInboundSilenceDeadlineMs, inboundLease)
             inboundLease = Math.Min(CLng(Integer.MaxValue), inboundLease)
             InboundSilenceDeadlineMilliseconds = CInt(inboundLease)
-            Dim authoritativeResponseLease = Math.Min(
+            AuthoritativeResponseDeadlineMilliseconds = Math.Min(
                 MaximumAuthoritativeResponseDeadlineMs,
                 Math.Max(MinimumAuthoritativeResponseDeadlineMs, heartbeatLease \ 2))
-            AuthoritativeResponseDeadlineMilliseconds = authoritativeResponseLease
             ' Seeding the timestamp here measures silence from construction. Leaving it at zero
             ' would make the connection read as instantly stale.
             MarkInboundActivity()
@@ -2535,11 +2534,9 @@ Public Class WebSocketServer
 
     Private Shared Async Function SendMessageAsync(context As ConnectionContext, message As String) As Task
         ' ClientWebSocket permits concurrent receive/send, but not concurrent sends.
-        Dim acquiredLock = False
         ' WaitAsync honours the context token, so a send queued behind another ends with
         ' OperationCanceledException once the session stops.
         Await context.SendLock.WaitAsync(context.Token).ConfigureAwait(False)
-        acquiredLock = True
         Try
             ThrowIfObsolete(context)
             If context.Socket.State <> WebSocketState.Open Then
@@ -2550,9 +2547,7 @@ Public Class WebSocketServer
             Await context.Socket.SendAsync(New ArraySegment(Of Byte)(bytes), WebSocketMessageType.Text, True, context.Token).ConfigureAwait(False)
             ThrowIfObsolete(context)
         Finally
-            If acquiredLock Then
-                context.SendLock.Release()
-            End If
+            context.SendLock.Release()
         End Try
     End Function
 
@@ -2647,9 +2642,7 @@ Public Class WebSocketServer
                     silenceSource.Token)
                 ' Each receive gets its own silence timer, so any frame, even a fragment, restarts
                 ' the clock.
-                Dim completed = Await Task.WhenAny(
-                    CType(receiveTask, Task),
-                    CType(silenceDeadline, Task)).ConfigureAwait(False)
+                Dim completed = Await Task.WhenAny(receiveTask, silenceDeadline).ConfigureAwait(False)
                 ' If the context token cancels, the delay also finishes. The context is then no
                 ' longer current or has already failed, so FailCurrentConnection publishes
                 ' nothing. The abandoned receive is ended by StopTransport's cancel and abort.
