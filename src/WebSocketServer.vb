@@ -76,10 +76,9 @@ Public Class WebSocketServer
     Private Shared currentContext As ConnectionContext = Nothing
     Private Shared currentState As ConnectorState = ConnectorState.Stopped
     ''' <summary>
-    ''' Must match BuildStatus(Stopped, 0, "") for the constants above, so a status read before any
-    ''' start has the same shape as later ones.
+    ''' Built by BuildStatus, so a status read before any start has the same shape as later ones.
     ''' </summary>
-    Private Shared currentStatus As String = "connector=2.0.0.0;protocol=2;generation=0;state=STOPPED;detail="
+    Private Shared currentStatus As String = BuildStatus(ConnectorState.Stopped, 0, String.Empty)
 
     Public Shared DebugEnabled As Boolean = False
     ''' <summary>
